@@ -447,12 +447,12 @@ Public Class CBFormCtrl
         CtrlName = ctrl.GetType.Name
         PartialName = ctrl.GetType.Namespace
 
-        Dim pdc As ComponentModel.PropertyDescriptorCollection = ComponentModel.TypeDescriptor.GetProperties(ctrl)
+        Dim pdc As System.ComponentModel.PropertyDescriptorCollection = System.ComponentModel.TypeDescriptor.GetProperties(ctrl)
 
         ' Only properties whose type is serializable are stored, so the whole record can be
         ' serialized. A property whose getter throws is traced and skipped, and the remaining
         ' properties are still copied.
-        For Each pd As ComponentModel.PropertyDescriptor In pdc
+        For Each pd As System.ComponentModel.PropertyDescriptor In pdc
             Try
                 If (pd.PropertyType.IsSerializable = True) Then
                     m_propertyList.Add(pd.Name, pd.GetValue(ctrl))

@@ -1,0 +1,76 @@
+' Stand-in for WMI, Windows' own management service, which Mono does not implement. It answers
+' "SELECT * FROM Win32_NetworkAdapterConfiguration" from this machine's network interfaces. Only
+' the members that Ralvaria.Forms calls are here.
+Namespace System.Management
+
+    Public Class ManagementObjectSearcher
+        Private ReadOnly m_query As String
+
+        Public Sub New(queryString As String)
+            m_query = queryString
+        End Sub
+
+        Public Function [Get]() As ManagementObjectCollection
+            Dim words() As String = m_query.Split(New Char() {" "c, vbTab(0)}, StringSplitOptions.RemoveEmptyEntries)
+            Dim iFrom As Integer = Array.FindIndex(words, Function(w) w.Equals("FROM", StringComparison.OrdinalIgnoreCase))
+            If iFrom < 0 OrElse iFrom = words.Length - 1 OrElse
+                    Not words(iFrom + 1).Equals("Win32_NetworkAdapterConfiguration", StringComparison.OrdinalIgnoreCase) Then
+                Throw New NotSupportedException("Only Win32_NetworkAdapterConfiguration is answered: " & m_query)
+            End If
+            Dim adapters As New List(Of ManagementObject)
+            For Each nic As NetworkInterface In NetworkInterface.GetAllNetworkInterfaces()
+                adapters.Add(AdapterConfiguration(nic))
+            Next
+            Return New ManagementObjectCollection(adapters)
+        End Function
+
+        ''' <summary>
+        ''' IPv4 addresses come before IPv6 ones; an IPv4 subnet is a mask, an IPv6 one a prefix length.
+        ''' </summary>
+        Private Shared Function AdapterConfiguration(nic As NetworkInterface) As ManagementObject
+            Dim addresses As New List(Of String)
+            Dim subnets As New List(Of String)
+            For Each family As AddressFamily In {AddressFamily.InterNetwork, AddressFamily.InterNetworkV6}
+                For Each ua As UnicastIPAddressInformation In nic.GetIPProperties().UnicastAddresses
+                    If ua.Address.AddressFamily = family Then
+                        addresses.Add(ua.Address.ToString())
+                        subnets.Add(If(family = AddressFamily.InterNetwork, ua.IPv4Mask.ToString(), ua.PrefixLength.ToString()))
+                    End If
+                Next
+            Next
+            Dim obj As New ManagementObject()
+            obj.Properties("IPEnabled") = nic.OperationalStatus = OperationalStatus.Up AndAlso addresses.Count > 0
+            obj.Properties("IPAddress") = If(addresses.Count > 0, addresses.ToArray(), Nothing)
+            obj.Properties("IPSubnet") = If(subnets.Count > 0, subnets.ToArray(), Nothing)
+            Return obj
+        End Function
+    End Class
+
+    Public Class ManagementObjectCollection
+        Implements IEnumerable(Of ManagementObject)
+
+        Private ReadOnly m_items As List(Of ManagementObject)
+
+        Friend Sub New(items As List(Of ManagementObject))
+            m_items = items
+        End Sub
+
+        Public Function GetEnumerator() As IEnumerator(Of ManagementObject) Implements IEnumerable(Of ManagementObject).GetEnumerator
+            Return m_items.GetEnumerator()
+        End Function
+
+        Private Function GetEnumeratorUntyped() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return GetEnumerator()
+        End Function
+    End Class
+
+    Public Class ManagementObject
+        Friend ReadOnly Properties As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+
+        Default Public ReadOnly Property Item(propertyName As String) As Object
+            Get
+                Return Properties(propertyName)
+            End Get
+        End Property
+    End Class
+End Namespace
