@@ -151,7 +151,7 @@ Public Class frmCropImage
         picPreview.Image = m_imgInitial
         picOriginal.Image = m_imgInitial
 
-        ToolStrip1.Visible = m_bHideMenu
+        ToolStrip1.Visible = Not m_bHideMenu
 
 
     End Sub

@@ -42,7 +42,7 @@ Public Class frmInputBox
     Private Sub txtPassword_Keydown(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles txtInput.KeyDown
         ' Only single-line boxes accept on Enter, since multi-line boxes need Enter for new lines.
         If Not txtInput.Multiline Then
-            If e.KeyCode.ToString = "Return" Then
+            If e.KeyCode = Keys.Enter Then
                 Me.DialogResult = Windows.Forms.DialogResult.OK
             End If
         End If

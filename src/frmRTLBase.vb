@@ -40,10 +40,11 @@ Public Class frmRTLBase
         If CurCultureInfo Is Nothing Then CurCultureInfo = GetCurrentCultureInfo()
         If resMgr Is Nothing Then
             Try
-                ' Any failure is swallowed; while resMgr stays Nothing, lookups return an empty
-                ' string.
-                resMgr = New System.Resources.ResourceManager(Reflection.Assembly.GetEntryAssembly.GetName.Name & ".Global", Assembly.GetEntryAssembly)
-                resMgr.GetResourceSet(CurCultureInfo, True, True)
+                ' The manager is kept only once it found its resources. Any failure is swallowed;
+                ' while resMgr stays Nothing, lookups return an empty string.
+                Dim mgr As New System.Resources.ResourceManager(Reflection.Assembly.GetEntryAssembly.GetName.Name & ".Global", Assembly.GetEntryAssembly)
+                mgr.GetResourceSet(CurCultureInfo, True, True)
+                resMgr = mgr
             Catch ex As Exception
             End Try
         End If
