@@ -86,7 +86,11 @@ Public Module modFormFunctions
     End Sub
 
     Public Sub CopyImageToClipboard(ByVal picItem As PictureBox, Optional ByVal txtDataCopy As TextBox = Nothing, Optional ByVal f As Font = Nothing, Optional ByVal sText As String = "Copied")
-
+        Clipboard.SetImage(picItem.Image)
+        If txtDataCopy IsNot Nothing Then
+            If f IsNot Nothing Then txtDataCopy.Font = f
+            txtDataCopy.Text = sText
+        End If
     End Sub
 
     Public Sub ShowContextMenuBottomLeft(ByVal cm As ContextMenu, ByVal frm As Form)

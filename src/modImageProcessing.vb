@@ -77,9 +77,34 @@ Public Module modImageProcessing
     End Function
 
     Public Function ConvertTo8bpp(ByVal org As Bitmap) As Bitmap
-        'this does return a bitmap with the correct dimensions but no bits
         Dim ret As Bitmap = New Bitmap(org.Width, org.Height, System.Drawing.Imaging.PixelFormat.Format8bppIndexed)
         ret.SetResolution(org.HorizontalResolution, org.VerticalResolution)
+
+        ' Each pixel takes the index of the nearest colour of the new bitmap's palette.
+        Dim palette() As Color = ret.Palette.Entries
+        Dim nearest As New Dictionary(Of Integer, Byte)
+        Dim data As BitmapData = ret.LockBits(New Rectangle(0, 0, ret.Width, ret.Height), ImageLockMode.WriteOnly, ret.PixelFormat)
+        Dim row(data.Stride - 1) As Byte
+        For y As Integer = 0 To ret.Height - 1
+            For x As Integer = 0 To ret.Width - 1
+                Dim c As Color = org.GetPixel(x, y)
+                If Not nearest.TryGetValue(c.ToArgb, row(x)) Then
+                    Dim iBest As Integer = Integer.MaxValue
+                    For i As Integer = 0 To palette.Length - 1
+                        Dim dR As Integer = CInt(c.R) - palette(i).R
+                        Dim dG As Integer = CInt(c.G) - palette(i).G
+                        Dim dB As Integer = CInt(c.B) - palette(i).B
+                        If dR * dR + dG * dG + dB * dB < iBest Then
+                            iBest = dR * dR + dG * dG + dB * dB
+                            row(x) = i
+                        End If
+                    Next
+                    nearest.Add(c.ToArgb, row(x))
+                End If
+            Next
+            System.Runtime.InteropServices.Marshal.Copy(row, 0, data.Scan0 + y * data.Stride, data.Stride)
+        Next
+        ret.UnlockBits(data)
         Return ret
     End Function
 
@@ -605,7 +630,7 @@ Error_Handler:
         Return newImage
     End Function
 
-    Public Function Base64ToImage(base64string As String, sErr As String)
+    Public Function Base64ToImage(base64string As String, ByRef sErr As String)
         Dim bmpReturn As Image = Nothing
         Try
             Dim byteBuffer As Byte() = Convert.FromBase64String(base64string)

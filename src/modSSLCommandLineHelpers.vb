@@ -12,6 +12,8 @@ Public Module modSSLCommandLineHelpers
     ''' <param name="tt">tooltip to fill</param>
     Public Sub CheckSSLPortAndSetButtonInfo(ByVal txt As String, ByVal btn As Button, ByVal tt As ToolTip)
         btn.Image = My.Resources.lock
+        Dim sn As StoreName, sHash As String = ""
+        If SeeIfSSLPortIsBound(txt, sn, sHash) Then tt.SetToolTip(btn, GetToolTipTextForCertificate(sn, sHash))
     End Sub
 
 
