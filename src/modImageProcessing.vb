@@ -132,7 +132,7 @@ Public Module modImageProcessing
 
     Public Sub FindRGB(ByVal Col As System.Drawing.Color, ByRef R As Integer, _
             ByRef G As Integer, ByRef B As Integer)
-        FindRGB(Col.ToArgb, R, G, B)
+        FindRGB(RGB(Col.R, Col.G, Col.B), R, G, B)
     End Sub
 
     Public Function makeColorRGB(ByVal oldColor As Color) As Color
