@@ -1,0 +1,53 @@
+Imports System.Reflection
+
+''' <summary>
+''' Drives modal dialogs from a timer on the test's own thread, as a user would.
+''' </summary>
+Friend Module DialogDriver
+    ''' <summary>
+    ''' Runs act once a visible form of type T is open.
+    ''' </summary>
+    Sub WhenShown(Of T As Form)(act As Action(Of T))
+        Dim tmr As New Timer With {.Interval = 50}
+        AddHandler tmr.Tick, Sub()
+                                 Dim f As T = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(x) x.Visible)
+                                 If f IsNot Nothing Then
+                                     tmr.Dispose()
+                                     act(f)
+                                 End If
+                             End Sub
+        tmr.Start()
+    End Sub
+
+    ''' <summary>
+    ''' Closes the next message box and hands back its text through the returned list.
+    ''' </summary>
+    Function CloseNextMessageBox() As List(Of String)
+        Dim seen As New List(Of String)
+        Dim tmr As New Timer With {.Interval = 50}
+        AddHandler tmr.Tick, Sub()
+                                 For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                     If f.GetType().Name.Contains("MessageBox") Then
+                                         tmr.Dispose()
+                                         seen.Add(String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text)) & " " & MessageText(f))
+                                         f.Close()
+                                         Exit For
+                                     End If
+                                 Next
+                             End Sub
+        tmr.Start()
+        Return seen
+    End Function
+
+    Private Function MessageText(f As Form) As String
+        Dim fld As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Return If(fld Is Nothing, "", CStr(fld.GetValue(f)))
+    End Function
+
+    ''' <summary>
+    ''' Calls a control's protected On... method, as the window would on input.
+    ''' </summary>
+    Sub Raise(ctl As Control, sMethod As String, e As EventArgs)
+        GetType(Control).GetMethod(sMethod, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(ctl, {e})
+    End Sub
+End Module
