@@ -5,7 +5,8 @@ Imports System.Reflection
 ''' </summary>
 Friend Module DialogDriver
     ''' <summary>
-    ''' Runs act once a visible form of type T is open.
+    ''' Runs act once a visible form of type T is open; a form still open two seconds later is
+    ''' closed, so that a dialog that fails to close fails its test instead of hanging.
     ''' </summary>
     Sub WhenShown(Of T As Form)(act As Action(Of T))
         Dim tmr As New Timer With {.Interval = 50}
@@ -13,6 +14,12 @@ Friend Module DialogDriver
                                  Dim f As T = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(x) x.Visible)
                                  If f IsNot Nothing Then
                                      tmr.Dispose()
+                                     Dim guard As New Timer With {.Interval = 2000}
+                                     AddHandler guard.Tick, Sub()
+                                                                guard.Dispose()
+                                                                If Not f.IsDisposed Then f.Close()
+                                                            End Sub
+                                     guard.Start()
                                      act(f)
                                  End If
                              End Sub
