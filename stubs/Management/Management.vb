@@ -34,15 +34,29 @@ Namespace System.Management
                 For Each ua As UnicastIPAddressInformation In nic.GetIPProperties().UnicastAddresses
                     If ua.Address.AddressFamily = family Then
                         addresses.Add(ua.Address.ToString())
-                        subnets.Add(If(family = AddressFamily.InterNetwork, ua.IPv4Mask.ToString(), ua.PrefixLength.ToString()))
+                        subnets.Add(If(family = AddressFamily.InterNetwork, ua.IPv4Mask.ToString(), Ipv6PrefixLength(ua.Address)))
                     End If
                 Next
             Next
             Dim obj As New ManagementObject()
-            obj.Properties("IPEnabled") = nic.OperationalStatus = OperationalStatus.Up AndAlso addresses.Count > 0
+            ' Linux reports the loopback's state as unknown although it is up.
+            obj.Properties("IPEnabled") = (nic.OperationalStatus = OperationalStatus.Up OrElse nic.OperationalStatus = OperationalStatus.Unknown) AndAlso addresses.Count > 0
             obj.Properties("IPAddress") = If(addresses.Count > 0, addresses.ToArray(), Nothing)
             obj.Properties("IPSubnet") = If(subnets.Count > 0, subnets.ToArray(), Nothing)
             Return obj
+        End Function
+
+        ''' <summary>
+        ''' Mono has no PrefixLength; Linux lists each IPv6 address with its prefix length in hex in
+        ''' /proc/net/if_inet6.
+        ''' </summary>
+        Private Shared Function Ipv6PrefixLength(address As Net.IPAddress) As String
+            Dim sHex As String = String.Concat(address.GetAddressBytes().Select(Function(b) b.ToString("x2")))
+            For Each sLine As String In IO.File.ReadAllLines("/proc/net/if_inet6")
+                Dim fields() As String = sLine.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+                If fields(0) = sHex Then Return Convert.ToInt32(fields(2), 16).ToString()
+            Next
+            Return ""
         End Function
     End Class
 
