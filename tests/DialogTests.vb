@@ -102,6 +102,38 @@ Public Class DialogTests
     End Sub
 
     <Fact>
+    Public Sub ToolStripOpensSavesAndClears()
+        Dim sIn As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".jpg")
+        Dim sOut As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".jpg")
+        Gradient(120, 80).Save(sIn, Imaging.ImageFormat.Jpeg)
+        Dim openedSizes As New List(Of Size)
+        Dim cleared As Boolean
+        WhenShown(Of frmCropImage)(Sub(f)
+                                       AnswerFileDialog(sIn)
+                                       f.tsbtnOpen.PerformClick()
+                                       openedSizes.AddRange({f.picOriginal.Image.Size, f.picPreview.Image.Size})
+                                       AnswerFileDialog(sOut)
+                                       f.tsbtnSave.PerformClick()
+                                       f.tsbtnClear.PerformClick()
+                                       cleared = f.picOriginal.Image Is Nothing AndAlso f.picPreview.Image Is Nothing
+                                       f.Close()
+                                   End Sub)
+        Try
+            Using frm As New frmCropImage
+                frm.GetCroppedImage()
+            End Using
+            Assert.Equal({New Size(120, 80), New Size(120, 80)}, openedSizes)
+            Assert.True(cleared)
+            Using saved As Image = Image.FromFile(sOut)
+                Assert.Equal(New Size(225, 225), saved.Size)
+            End Using
+        Finally
+            File.Delete(sIn)
+            File.Delete(sOut)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SavePhotoWritesAJpegOfWidthBy225()
         Dim sFile As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".jpg")
         Try
