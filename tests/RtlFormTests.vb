@@ -1,5 +1,6 @@
 Imports System.Reflection
 Imports System.Reflection.Emit
+Imports System.Runtime.InteropServices
 Imports System.Threading
 
 ''' <summary>
@@ -8,6 +9,10 @@ Imports System.Threading
 ''' resources.
 ''' </summary>
 Public Class RtlHost
+    <DllImport("libX11")>
+    Private Shared Function XSetErrorHandler(handler As IntPtr) As IntPtr
+    End Function
+
     Public Shared Sub Run()
         Using f As New frmRTLBase, pnl As New Panel With {.Size = New Size(200, 100)}
             Dim btn As New Button With {.Location = New Point(10, 5), .Size = New Size(50, 20)}
@@ -50,6 +55,10 @@ Public Class RtlHost
             </configuration>.ToString())
         Dim uiCulture As Globalization.CultureInfo = Thread.CurrentThread.CurrentUICulture
         Dim setup As New AppDomainSetup With {.ApplicationBase = sDir, .ConfigurationFile = sExe & ".config"}
+        ' The host's Windows Forms sets the process's X error handler; it goes with its domain, so
+        ' this domain's comes back afterwards.
+        Dim xErrorHandler As IntPtr = XSetErrorHandler(IntPtr.Zero)
+        XSetErrorHandler(xErrorHandler)
         Dim domain As AppDomain = AppDomain.CreateDomain(name.Name, Nothing, setup)
         Try
             domain.ExecuteAssembly(sExe)
@@ -57,6 +66,7 @@ Public Class RtlHost
         Finally
             Thread.CurrentThread.CurrentUICulture = uiCulture
             AppDomain.Unload(domain)
+            XSetErrorHandler(xErrorHandler)
             File.Delete(sExe)
             File.Delete(sExe & ".config")
         End Try
