@@ -94,8 +94,9 @@ Public Module modImageProcessing
                         Dim dR As Integer = CInt(c.R) - palette(i).R
                         Dim dG As Integer = CInt(c.G) - palette(i).G
                         Dim dB As Integer = CInt(c.B) - palette(i).B
-                        If dR * dR + dG * dG + dB * dB < iBest Then
-                            iBest = dR * dR + dG * dG + dB * dB
+                        Dim iDistance As Integer = dR * dR + dG * dG + dB * dB
+                        If iDistance < iBest Then
+                            iBest = iDistance
                             row(x) = i
                         End If
                     Next
