@@ -192,12 +192,27 @@ static unsigned int end_list(char *out, unsigned int size, size_t used, int comp
     return utf8_chars(out, used);
 }
 
+/* The section names of all lines, or the keys of lines from..to, each ended by a NUL. */
+static unsigned int list_names(const Lines *l, int from, int to, int sections, char *out, unsigned int size)
+{
+    size_t used = 0;
+    int complete = 1, i;
+    for (i = from; i < to && complete; i++) {
+        const char *value;
+        char *name = sections ? section_of(l->lines[i]) : key_of(l->lines[i], &value);
+        if (name)
+            complete = add_name(out, size, &used, name);
+        free(name);
+    }
+    return end_list(out, size, used, complete);
+}
+
 unsigned int GetPrivateProfileStringA(const char *section, const char *key, const char *def,
                                       char *out, unsigned int size, const char *file)
 {
     Lines l = read_lines(file);
-    size_t used = 0;
-    int complete = 1, i, head;
+    size_t used;
+    int i, head;
     unsigned int result;
     const char *value = def ? def : "";
     char *found = NULL;
@@ -206,30 +221,14 @@ unsigned int GetPrivateProfileStringA(const char *section, const char *key, cons
         free_lines(&l);
         return 0;
     }
-    if (!section) {
-        for (i = 0; i < l.count && complete; i++) {
-            char *name = section_of(l.lines[i]);
-            if (name)
-                complete = add_name(out, size, &used, name);
-            free(name);
-        }
-        result = end_list(out, size, used, complete);
-        free_lines(&l);
-        return result;
-    }
-    head = find_section(&l, section);
-    if (!key) {
-        if (head >= 0) {
-            int end = section_end(&l, head);
-            for (i = head + 1; i < end && complete; i++) {
-                const char *v;
-                char *name = key_of(l.lines[i], &v);
-                if (name)
-                    complete = add_name(out, size, &used, name);
-                free(name);
-            }
-        }
-        result = end_list(out, size, used, complete);
+    head = section ? find_section(&l, section) : -1;
+    if (!section || !key) {
+        if (!section)
+            result = list_names(&l, 0, l.count, 1, out, size);
+        else if (head >= 0)
+            result = list_names(&l, head + 1, section_end(&l, head), 0, out, size);
+        else
+            result = end_list(out, size, 0, 1);
         free_lines(&l);
         return result;
     }
