@@ -7,28 +7,38 @@ Friend Module DialogDriver
     Private m_pending As Timer
 
     ''' <summary>
+    ''' Looks every 50 ms for what find gives; the first time it is there, act runs on it.
+    ''' </summary>
+    Private Function WhenFound(Of T As Class)(find As Func(Of T), act As Action(Of T)) As Timer
+        Dim tmr As New Timer With {.Interval = 50}
+        AddHandler tmr.Tick, Sub()
+                                 Dim found As T = find()
+                                 If found IsNot Nothing Then
+                                     tmr.Dispose()
+                                     act(found)
+                                 End If
+                             End Sub
+        tmr.Start()
+        Return tmr
+    End Function
+
+    ''' <summary>
     ''' Runs act once a visible form of type T is open; a form still open two seconds later is
     ''' closed, so that a dialog that fails to close fails its test instead of hanging.
     ''' </summary>
     Sub WhenShown(Of T As Form)(act As Action(Of T))
         ' A test that failed before its dialog opened leaves no timer behind to drive the next one's.
         If m_pending IsNot Nothing Then m_pending.Dispose()
-        Dim tmr As New Timer With {.Interval = 50}
-        m_pending = tmr
-        AddHandler tmr.Tick, Sub()
-                                 Dim f As T = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(x) x.Visible)
-                                 If f IsNot Nothing Then
-                                     tmr.Dispose()
-                                     Dim guard As New Timer With {.Interval = 2000}
-                                     AddHandler guard.Tick, Sub()
-                                                                guard.Dispose()
-                                                                If Not f.IsDisposed Then f.Close()
-                                                            End Sub
-                                     guard.Start()
-                                     act(f)
-                                 End If
-                             End Sub
-        tmr.Start()
+        m_pending = WhenFound(Function() Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(x) x.Visible),
+                              Sub(f)
+                                  Dim guard As New Timer With {.Interval = 2000}
+                                  AddHandler guard.Tick, Sub()
+                                                             guard.Dispose()
+                                                             If Not f.IsDisposed Then f.Close()
+                                                         End Sub
+                                  guard.Start()
+                                  act(f)
+                              End Sub)
     End Sub
 
     ''' <summary>
@@ -36,18 +46,11 @@ Friend Module DialogDriver
     ''' </summary>
     Function CloseNextMessageBox() As List(Of String)
         Dim seen As New List(Of String)
-        Dim tmr As New Timer With {.Interval = 50}
-        AddHandler tmr.Tick, Sub()
-                                 For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                                     If f.GetType().Name.Contains("MessageBox") Then
-                                         tmr.Dispose()
-                                         seen.Add(String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text)) & " " & MessageText(f))
-                                         f.Close()
-                                         Exit For
-                                     End If
-                                 Next
-                             End Sub
-        tmr.Start()
+        WhenFound(Function() Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name.Contains("MessageBox")),
+                  Sub(f)
+                      seen.Add(String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text)) & " " & MessageText(f))
+                      f.Close()
+                  End Sub)
         Return seen
     End Function
 
@@ -60,15 +63,11 @@ Friend Module DialogDriver
     ''' Answers the next open or save file dialog with sFile, typed into its file name box.
     ''' </summary>
     Sub AnswerFileDialog(sFile As String)
-        Dim tmr As New Timer With {.Interval = 50}
-        AddHandler tmr.Tick, Sub()
-                                 Dim dlg As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Visible AndAlso f.GetType().Name = "DialogForm")
-                                 If dlg Is Nothing Then Return
-                                 tmr.Dispose()
-                                 dlg.Controls.OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = sFile
-                                 dlg.Controls.OfType(Of Button).First(Function(b) b.Text = "Open" OrElse b.Text = "Save").PerformClick()
-                             End Sub
-        tmr.Start()
+        WhenFound(Function() Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Visible AndAlso f.GetType().Name = "DialogForm"),
+                  Sub(dlg)
+                      dlg.Controls.OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = sFile
+                      dlg.Controls.OfType(Of Button).First(Function(b) b.Text = "Open" OrElse b.Text = "Save").PerformClick()
+                  End Sub)
     End Sub
 
     ''' <summary>

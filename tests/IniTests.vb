@@ -27,12 +27,20 @@ Public Class IniTests
         Assert.Equal("Bye", ini.Read_Ini("Main", "Greeting"))
     End Sub
 
-    <Fact>
-    Public Sub SectionsAndKeysAreListedAndReadAsTables()
+    ''' <summary>
+    ''' Section A holds k1 and k2 (with blanks round its value), section B holds k3.
+    ''' </summary>
+    Private Function TwoSections() As cINI
         Dim ini As New cINI(m_sFile)
         ini.Write_Ini("A", "k1", "v1")
         ini.Write_Ini("A", "k2", " v2 ")
         ini.Write_Ini("B", "k3", "v3")
+        Return ini
+    End Function
+
+    <Fact>
+    Public Sub SectionsAndKeysAreListedAndReadAsTables()
+        Dim ini As cINI = TwoSections()
         Assert.Equal({"A", "B"}, ini.Read_Sections())
         Assert.Equal("k1" & vbNullChar & "k2", ini.Read_Keys("A"))
         Dim ht As Hashtable = ini.ReadIniAsHashTable()
@@ -43,10 +51,7 @@ Public Class IniTests
 
     <Fact>
     Public Sub KeysAndSectionsAreDeletedAndTheFileReset()
-        Dim ini As New cINI(m_sFile)
-        ini.Write_Ini("A", "k1", "v1")
-        ini.Write_Ini("A", "k2", "v2")
-        ini.Write_Ini("B", "k3", "v3")
+        Dim ini As cINI = TwoSections()
         Assert.True(ini.DeleteKey("A", "k1"))
         Assert.Equal("k2", ini.Read_Keys("A"))
         Assert.True(ini.DeleteSection("B"))
