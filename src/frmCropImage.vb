@@ -265,7 +265,7 @@ Public Class frmCropImage
         If result = DialogResult.OK Then
             strFilename = FS.FileName
             Try
-                Dim tmpImage As Image = picPreview.Image
+                Dim tmpImage As Image = New Bitmap(picPreview.Image)
                 ' SavePhoto catches its own errors and returns False, so a failed save reaches
                 ' neither this Catch nor the user.
                 SavePhoto(tmpImage, strFilename, 225)

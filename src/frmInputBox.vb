@@ -43,7 +43,7 @@ Public Class frmInputBox
         ' Only single-line boxes accept on Enter, since multi-line boxes need Enter for new lines.
         If Not txtInput.Multiline Then
             If e.KeyCode = Keys.Enter Then
-                Me.DialogResult = Windows.Forms.DialogResult.OK
+                btnAccept_Click(sender, e)
             End If
         End If
     End Sub

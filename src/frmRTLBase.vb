@@ -210,9 +210,9 @@ Public Class frmRTLBase
             ' Existing keys keep their old value even when data holds a different one.
             If dicOldEntries.ContainsKey(sKey) = False Then
                 'add new value
-                Dim sVal = data.Item(sKey).ToString
+                Dim sVal = data.Item(sKey)
                 If sVal Is Nothing Then sVal = ""
-                writer.AddResource(sKey, sVal)
+                writer.AddResource(sKey, sVal.ToString)
             End If
         Next
 

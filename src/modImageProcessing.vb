@@ -78,7 +78,7 @@ Public Module modImageProcessing
 
     Public Function ConvertTo8bpp(ByVal org As Bitmap) As Bitmap
         Dim ret As Bitmap = New Bitmap(org.Width, org.Height, System.Drawing.Imaging.PixelFormat.Format8bppIndexed)
-        ret.SetResolution(org.HorizontalResolution, org.VerticalResolution)
+        If org.HorizontalResolution > 0 AndAlso org.VerticalResolution > 0 Then ret.SetResolution(org.HorizontalResolution, org.VerticalResolution)
 
         ' Each pixel takes the index of the nearest colour of the new bitmap's palette.
         Dim palette() As Color = ret.Palette.Entries
@@ -442,9 +442,8 @@ Public Module modImageProcessing
                 ' JPEG data is written whatever extension sFile has.
                 img.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
                 bImage = ms.ToArray()
-                ByteArrayToFile(sFile, bImage)
+                Return ByteArrayToFile(sFile, bImage)
             End Using
-            Return True
         Catch ex As Exception
             Return False
         End Try

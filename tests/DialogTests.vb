@@ -17,17 +17,22 @@ Public Class DialogTests
     Public Sub ShortTextShowsTheLengthMessageAndKeepsTheBoxOpen()
         Dim rst As DialogResult
         Dim messages As List(Of String) = Nothing
+        Dim enterMessages As List(Of String) = Nothing
         WhenShown(Of frmInputBox)(Sub(f)
                                       messages = CloseNextMessageBox()
                                       f.txtInput.Text = "ab"
                                       f.btnAccept.PerformClick()
                                       Assert.True(f.Visible)
+                                      enterMessages = CloseNextMessageBox()
+                                      Raise(f.txtInput, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+                                      Assert.Equal(DialogResult.None, f.DialogResult)
                                       f.txtInput.Text = "abc"
                                       f.btnAccept.PerformClick()
                                   End Sub)
         Assert.Equal("abc", frmInputBox.ShowInputForm("Name", False, , , rst, , , , 3))
         Assert.Equal(DialogResult.OK, rst)
         Assert.Contains("Error, Length is incorrect, must be 3", messages.Single())
+        Assert.Contains("Error, Length is incorrect, must be 3", enterMessages.Single())
     End Sub
 
     <Fact>
@@ -111,9 +116,10 @@ Public Class DialogTests
         WhenShown(Of frmCropImage)(Sub(f)
                                        AnswerFileDialog(sIn)
                                        f.tsbtnOpen.PerformClick()
-                                       openedSizes.AddRange({f.picOriginal.Image.Size, f.picPreview.Image.Size})
                                        AnswerFileDialog(sOut)
                                        f.tsbtnSave.PerformClick()
+                                       ' Saving leaves the crop on screen.
+                                       openedSizes.AddRange({f.picOriginal.Image.Size, f.picPreview.Image.Size})
                                        f.tsbtnClear.PerformClick()
                                        cleared = f.picOriginal.Image Is Nothing AndAlso f.picPreview.Image Is Nothing
                                        f.Close()

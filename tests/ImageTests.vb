@@ -89,6 +89,7 @@ Public Class ImageTests
             Assert.Equal(ImageFormat.Jpeg.Guid, fromFile.RawFormat.Guid)
         End Using
         File.Delete(sFile)
+        Assert.False(ConvertImageToFile(bmp, Path.Combine(TempFile(""), "missing.jpg")))
         Dim sTemp As String = ""
         Assert.True(ConvertImageToTempFile(bmp, sTemp))
         Assert.Equal(ConvertImageToByteArray(bmp), File.ReadAllBytes(sTemp))
@@ -136,5 +137,7 @@ Public Class ImageTests
             Assert.Equal(Color.Blue.ToArgb(), indexed.GetPixel(35, 15).ToArgb())
         End Using
         File.Delete(sFile)
+        ' A bitmap made in code reports no resolution under Mono.
+        Assert.Equal(Color.Red.ToArgb(), ConvertTo8bpp(Picture(40, 20)).GetPixel(5, 5).ToArgb())
     End Sub
 End Class

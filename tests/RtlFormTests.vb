@@ -99,14 +99,14 @@ Public Class RtlFormTests
                 w.AddResource("Keep", "old")
                 w.AddResource("Drop", "gone")
             End Using
-            frmRTLBase.UpdateResourceFile(New Hashtable From {{"Keep", "new"}, {"Add", "added"}}, New List(Of String) From {"Drop"}, sFile)
+            frmRTLBase.UpdateResourceFile(New Hashtable From {{"Keep", "new"}, {"Add", "added"}, {"Empty", Nothing}}, New List(Of String) From {"Drop"}, sFile)
             Dim entries As New Dictionary(Of String, String)
             Using r As New Resources.ResXResourceReader(sFile)
                 For Each e As DictionaryEntry In r
                     entries.Add(e.Key, e.Value)
                 Next
             End Using
-            Assert.Equal(New Dictionary(Of String, String) From {{"Keep", "old"}, {"Add", "added"}}, entries)
+            Assert.Equal(New Dictionary(Of String, String) From {{"Keep", "old"}, {"Add", "added"}, {"Empty", ""}}, entries)
         Finally
             File.Delete(sFile)
         End Try
