@@ -88,7 +88,8 @@ Public Module modImageProcessing
         For y As Integer = 0 To ret.Height - 1
             For x As Integer = 0 To ret.Width - 1
                 Dim c As Color = org.GetPixel(x, y)
-                If Not nearest.TryGetValue(c.ToArgb, row(x)) Then
+                Dim iArgb As Integer = c.ToArgb
+                If Not nearest.TryGetValue(iArgb, row(x)) Then
                     Dim iBest As Integer = Integer.MaxValue
                     For i As Integer = 0 To palette.Length - 1
                         Dim dR As Integer = CInt(c.R) - palette(i).R
@@ -100,7 +101,7 @@ Public Module modImageProcessing
                             row(x) = i
                         End If
                     Next
-                    nearest.Add(c.ToArgb, row(x))
+                    nearest.Add(iArgb, row(x))
                 End If
             Next
             System.Runtime.InteropServices.Marshal.Copy(row, 0, data.Scan0 + y * data.Stride, data.Stride)

@@ -30,8 +30,9 @@ Namespace System.Management
         Private Shared Function AdapterConfiguration(nic As NetworkInterface) As ManagementObject
             Dim addresses As New List(Of String)
             Dim subnets As New List(Of String)
+            Dim unicast As UnicastIPAddressInformationCollection = nic.GetIPProperties().UnicastAddresses
             For Each family As AddressFamily In {AddressFamily.InterNetwork, AddressFamily.InterNetworkV6}
-                For Each ua As UnicastIPAddressInformation In nic.GetIPProperties().UnicastAddresses
+                For Each ua As UnicastIPAddressInformation In unicast
                     If ua.Address.AddressFamily = family Then
                         addresses.Add(ua.Address.ToString())
                         subnets.Add(If(family = AddressFamily.InterNetwork, ua.IPv4Mask.ToString(), Ipv6PrefixLength(ua.Address)))
