@@ -280,7 +280,7 @@ Public Class cMeasureString
 
     ''' <summary>
     ''' Fonts are shared by every call and every label, and the shown code never removes or disposes
-    ''' them. The key is the font name followed by the size, for example "Arial12".
+    ''' them. The key is the font name followed by the size and the style, for example "Arial12Bold".
     ''' </summary>
     Private Shared htFontCache As New Hashtable
     ''' <summary>
@@ -310,7 +310,7 @@ Public Class cMeasureString
 
                     While wBiggestFont >= wSmallestFont
                         Dim wMedSize = ((wBiggestFont - wSmallestFont) \ 2) + wSmallestFont
-                        sKey = lbl.Font.Name & CStr(wMedSize)
+                        sKey = lbl.Font.Name & CStr(wMedSize) & lbl.Font.Style.ToString
 
                         Dim wFont As Drawing.Font = Nothing
                         If htFontCache.ContainsKey(sKey) Then
@@ -334,7 +334,7 @@ Public Class cMeasureString
                     End While
 
                 End Using
-                sKey = lbl.Font.Name & CStr(iFontSize)
+                sKey = lbl.Font.Name & CStr(iFontSize) & lbl.Font.Style.ToString
                 If htFontCache.ContainsKey(sKey) Then
                     ' The cached instance is assigned directly, so several labels can hold the
                     ' same Font object.
@@ -359,7 +359,7 @@ Public Class cMeasureString
                     While wBiggestFont >= wSmallestFont
                         Dim wMedSize = ((wBiggestFont - wSmallestFont) \ 2) + wSmallestFont
                         Dim wFont As Drawing.Font = Nothing
-                        sKey = lbl.Font.Name & CStr(wMedSize)
+                        sKey = lbl.Font.Name & CStr(wMedSize) & lbl.Font.Style.ToString
 
                         If htFontCache.ContainsKey(sKey) Then
                             wFont = CType(htFontCache.Item(sKey), Drawing.Font)
@@ -381,7 +381,7 @@ Public Class cMeasureString
                     End While
 
                 End Using
-                sKey = lbl.Font.Name & CStr(iFontSize)
+                sKey = lbl.Font.Name & CStr(iFontSize) & lbl.Font.Style.ToString
 
                 If htFontCache.ContainsKey(sKey) Then
                     lbl.Font = htFontCache.Item(sKey)

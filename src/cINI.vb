@@ -42,8 +42,9 @@ Class cINI
     Sub iniSetup(Filename As String, sDirectory As String, BufferSize As Integer)
         m_Buffer = BufferSize
         ' Collapses the separator doubled by the join, e.g. "C:\data\" and "x.ini" give
-        ' "C:\data\x.ini".
+        ' "C:\data\x.ini". A network path keeps its leading "\\".
         m_File = (sDirectory & "\" & Filename).Replace("\\", "\").Replace("/\", "\")
+        If sDirectory.StartsWith("\\") Then m_File = "\" & m_File
     End Sub
     ''' <summary>
     ''' Renames the file to "&lt;name&gt;.bak". Any failure, such as a missing file or an existing
@@ -100,10 +101,9 @@ Class cINI
         retStr = New String(vbNullChar, m_Buffer)
         ' Null section and key names return all section names, each followed by a null. For
         ' example, "a\0b\0" with count 4 is trimmed to "a\0b" and split into {"a","b"}. When there
-        ' are no sections the buffer is not trimmed and every element is empty. ReadIniAsHashTable
-        ' skips those.
+        ' are no sections the result holds one empty element. ReadIniAsHashTable skips it.
         valSize = GetPrivateProfileString(Nothing, Nothing, Nothing, retStr, m_Buffer, m_File)
-        If valSize <> Nothing Then retStr = Left(retStr, valSize - 1)
+        If valSize <> Nothing Then retStr = Left(retStr, valSize - 1) Else retStr = ""
         Return Split(retStr, vbNullChar)
     End Function
     Function Read_Keys(ByRef iSection As String)
@@ -112,9 +112,9 @@ Class cINI
         Dim retStr As String
         Dim valSize As Integer
         retStr = New String(vbNullChar, m_Buffer)
-        ' Returns the key names as one null-separated string, not an array.
+        ' Returns the key names as one null-separated string, not an array; "" when there are none.
         valSize = GetPrivateProfileString(iSection, Nothing, Nothing, retStr, m_Buffer, m_File)
-        If valSize <> Nothing Then retStr = Left(retStr, valSize - 1)
+        If valSize <> Nothing Then retStr = Left(retStr, valSize - 1) Else retStr = ""
         Return retStr
     End Function
     ''' <summary>
@@ -154,8 +154,8 @@ Class cINI
             End If
             sVal = Replace(retStr.Trim, "%%&&Chr(13)&&%%", vbCrLf)
 
-            ' A key name that appears twice keeps its first value.
-            If sKey = "" OrElse Not ht.ContainsKey(sKey) Then
+            ' A key name that appears twice keeps its first value; a blank name is skipped.
+            If sKey <> "" AndAlso Not ht.ContainsKey(sKey) Then
                 ht.Add(sKey, sVal)
             End If
         Next

@@ -47,6 +47,8 @@ Public Class frmCropImage
 
             Dim grD As Graphics = Graphics.FromImage(bm_dest)
             grD.DrawImage(bm_source, 0, 0, bm_dest.Width + i, bm_dest.Height + i)
+            grD.Dispose()
+            bm_source.Dispose()
 
             picPreview.Image = bm_dest
             tempCnt = True
@@ -64,6 +66,9 @@ Public Class frmCropImage
             If e.Button = MouseButtons.Left Then
                 cropX = e.X
                 cropY = e.Y
+                ' A click without a drag leaves no size for the crop.
+                cropWidth = 0
+                cropHeight = 0
                 ' The pen is rebuilt on every press, so changes to cropPenColor and cropPenSize
                 ' apply from the next drag.
                 cropPen = New Pen(cropPenColor, cropPenSize)
@@ -91,8 +96,9 @@ Public Class frmCropImage
 
                 cropWidth = ((e.X - cropX))
                 cropHeight = ((e.Y - cropY))
-                picOriginal.CreateGraphics().DrawRectangle(cropPen, cropX, cropY, cropWidth, _
-                    cropHeight)
+                Using gr As Graphics = picOriginal.CreateGraphics()
+                    gr.DrawRectangle(cropPen, cropX, cropY, cropWidth, cropHeight)
+                End Using
 
                 lblCropRect.Text = "Rectangle in Original = (" & cropX & ", " & cropY & ", " & _
                     cropWidth & ", " & cropHeight & ")"
@@ -132,6 +138,8 @@ Public Class frmCropImage
                     grphx.PixelOffsetMode = Drawing2D.PixelOffsetMode.HighQuality
                     grphx.CompositingQuality = Drawing2D.CompositingQuality.HighQuality
                     grphx.DrawImage(borjbitmap, 0, 0, croprectangle, GraphicsUnit.Pixel)
+                    grphx.Dispose()
+                    borjbitmap.Dispose()
                     picPreview.Image = cropBitmap
 
                 End If
@@ -187,6 +195,7 @@ Public Class frmCropImage
             objGraphics.CompositingQuality = Drawing2D.CompositingQuality.HighQuality
             objGraphics.InterpolationMode = Drawing2D.InterpolationMode.High
             objGraphics.DrawImage(objImage, objRectangle, 0, 0, objImage.Width, objImage.Height, GraphicsUnit.Pixel)
+            objGraphics.Dispose()
 
             Dim myEncoderParameters As EncoderParameters
             Dim myEncoder As System.Drawing.Imaging.Encoder
@@ -266,9 +275,8 @@ Public Class frmCropImage
             strFilename = FS.FileName
             Try
                 Dim tmpImage As Image = New Bitmap(picPreview.Image)
-                ' SavePhoto catches its own errors and returns False, so a failed save reaches
-                ' neither this Catch nor the user.
-                SavePhoto(tmpImage, strFilename, 225)
+                ' SavePhoto catches its own errors and returns False.
+                If Not SavePhoto(tmpImage, strFilename, 225) Then MsgBox("Error on Saving: " & strFilename)
             Catch ex As Exception
                 MsgBox("Error on Saving: " & ex.Message)
             End Try

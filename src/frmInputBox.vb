@@ -22,7 +22,8 @@ Public Class frmInputBox
         ' check dlgRst.
         dlgRst = input.ShowDialog()
 
-        Return input.txtInput.Text
+        ShowInputForm = input.txtInput.Text
+        input.Dispose()
     End Function
 
 

@@ -95,10 +95,10 @@ Public Module modFormFunctions
 
     Public Sub ShowContextMenuBottomLeft(ByVal cm As ContextMenu, ByVal frm As Form)
         Dim xPosition As Integer = 0
-        Dim yPosition As Integer = 0
+        Dim yPosition As Integer = frm.ClientSize.Height
         Dim xyPoint As Point = New Point(xPosition, yPosition)
 
-        ' (0,0) is the top-left of the form's client area.
+        ' (0, height) is the bottom-left of the form's client area.
         cm.Show(frm, xyPoint)
 
     End Sub
@@ -459,7 +459,7 @@ Public Module modFormFunctions
 			If dgv.Rows.Count > 0 Then
 				For Each dgvColumn As DataGridViewColumn In dgv.Columns
 					If dgvColumn.Index = dgv.Columns.Count - 1 Then
-						' Headers and last-column values are written without quotes.
+						' Headers are written without quotes.
 						objWriter.WriteLine(dgvColumn.HeaderText)
 					Else
 						objWriter.Write(dgvColumn.HeaderText & ",")
@@ -470,15 +470,15 @@ Public Module modFormFunctions
 					For Each dgvCell As DataGridViewCell In dgvRow.Cells
 						If dgvCell.OwningColumn.Index = dgv.Columns.Count - 1 Then
 							If Not dgvCell.Value Is Nothing Then
-								objWriter.WriteLine(dgvCell.Value.ToString)
+								objWriter.WriteLine("""" & dgvCell.Value.ToString.Replace("""", """""") & """")
 							Else
 								objWriter.WriteLine("")
 							End If
 						Else
 							If Not dgvCell.Value Is Nothing Then
-								' A value abc is written as "abc", and an empty cell as a bare
-								' comma.
-								objWriter.Write("""" & dgvCell.Value.ToString & """" & ",")
+								' A value abc is written as "abc", with any quote doubled, and an
+								' empty cell as a bare comma.
+								objWriter.Write("""" & dgvCell.Value.ToString.Replace("""", """""") & """" & ",")
 							Else
 								objWriter.Write("" & ",")
 							End If

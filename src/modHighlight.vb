@@ -160,6 +160,9 @@ Public Module modHighlight
 		ctl.Parent.Controls.Remove(m_lblHighLight2)
 		ctl.Parent.Controls.Remove(m_lblHighLight3)
 		ctl.Parent.ResumeLayout()
+		m_lblHighLight1?.Dispose()
+		m_lblHighLight2?.Dispose()
+		m_lblHighLight3?.Dispose()
 
 		m_lblHighLight1 = Nothing
 		m_lblHighLight2 = Nothing

@@ -36,7 +36,7 @@ Public Module modImageProcessing
 
             ' Any failure, including a Nothing array, returns False.
             Using ms As New IO.MemoryStream(bytes)
-                Image.FromStream(ms)
+                Image.FromStream(ms).Dispose()
             End Using
             Return True
         Catch ex As Exception
@@ -443,7 +443,7 @@ Public Module modImageProcessing
                 ' JPEG data is written whatever extension sFile has.
                 img.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
                 bImage = ms.ToArray()
-                Return ByteArrayToFile(sFile, bImage)
+                Return ByteArrayToFile(sFile, bImage, True)
             End Using
         Catch ex As Exception
             Return False
@@ -498,7 +498,7 @@ Error_Handler:
                 ' GetTempFileName already creates an empty file, so EraseOriginal is passed to
                 ' delete it before the data is written.
                 sFile = Path.GetTempFileName
-                ByteArrayToFile(sFile, bImage, True)
+                If Not ByteArrayToFile(sFile, bImage, True) Then Throw New IOException("Could not write " & sFile)
             End Using
             Return True
         Catch ex As Exception

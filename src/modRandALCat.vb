@@ -271,7 +271,7 @@ Public Module modRandALCat
     Private Function isFromTheSet1(ch As Char) As Boolean
 
         Static Set1 As Integer() = New Integer() {
-1580, 1581, 1582, 1607, 1593, 1594, 1601, 1602, 1579, 1589, 1590, 1591, 1603, 1605, 1606, 1578, 1604, 1576, 1610, 1587, 1588, 1592
+1580, 1581, 1582, 1607, 1593, 1594, 1601, 1602, 1579, 1589, 1590, 1591, 1603, 1605, 1606, 1578, 1604, 1576, 1610, 1587, 1588, 1592, 1574
                     }
         Dim i As Integer = 0
         For i = 0 To Set1.Length - 1
@@ -389,8 +389,11 @@ Public Module modRandALCat
                     ' unjoined.
                     PreviousMode = isFromTheSet1(StrInput((i - 1)))
                 End If
-                ' ' If there is a character on the left, and on the right, it will add the middle glyph, its Order+2  if starting from zero
-                If ((PreviousMode) And (NextISMode)) Then
+                ' A character of the block with no entry, such as the tatweel, is copied as it is.
+                If lidx = _lstOfGlyph.Count Then
+                    sbArabicString.Append(StrInput(i))
+                    ' ' If there is a character on the left, and on the right, it will add the middle glyph, its Order+2  if starting from zero
+                ElseIf ((PreviousMode) And (NextISMode)) Then
                     sbArabicString.Append(ChrW(_lstOfGlyph(lidx).midglyph))
 
                     'If there is no latter it on the left and exist on the right it will add the Last Glyph order + 1 , if starting from zero

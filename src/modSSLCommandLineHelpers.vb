@@ -159,7 +159,7 @@ Public Module modSSLCommandLineHelpers
             sCmdLine += """C:\Windows\System32\netsh.exe"" http delete sslcert 0.0.0.0:" & sPort & " & "
             sCmdLine += """C:\Windows\System32\netsh.exe"" http add sslcert ipport=0.0.0.0:" & sPort & " certhash=" & cert.Thumbprint & " appid={" & sAppID & "} certstorename=" & sn.ToString() & vbCrLf
 
-            sErr = sErr + "Automatically setting ssl cert failed. " + vbCrLf + sErr + "Open a new administrator command prompt." + vbCrLf + "Paste with Right Click, or Menu -> Edit -> Paste" + vbCrLf + sCmdLine + vbCrLf + "You should see 'SSL Certificate successfully added'"
+            sErr = "Automatically setting ssl cert failed. " + vbCrLf + sErr + "Open a new administrator command prompt." + vbCrLf + "Paste with Right Click, or Menu -> Edit -> Paste" + vbCrLf + sCmdLine + vbCrLf + "You should see 'SSL Certificate successfully added'"
             If (bClipboard) Then
                 ' Clipboard access needs an STA thread. This call is outside the Try, so a failure
                 ' here reaches the caller.

@@ -36,5 +36,10 @@ Public Class ColourAndTextTests
         Dim s As String = ChrW(&H628) & ChrW(&H627) & " " & ChrW(&H62F)
         ReverseStringIfNeeded(s)
         Assert.Equal(ChrW(&HFEA9) & " " & ChrW(&HFE8E) & ChrW(&HFE91), s)
+
+        ' beh, yeh with hamza, beh: yeh with hamza joins on both sides; a tatweel is kept as it is.
+        s = ChrW(&H628) & ChrW(&H626) & ChrW(&H628) & " " & ChrW(&H640)
+        ReverseStringIfNeeded(s)
+        Assert.Equal(ChrW(&H640) & " " & ChrW(&HFE90) & ChrW(&HFE8C) & ChrW(&HFE91), s)
     End Sub
 End Class

@@ -73,6 +73,9 @@ Public Class DialogTests
                                        Raise(f.picOriginal, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, 70, 40, 0))
                                        Raise(f.picOriginal, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 70, 40, 0))
                                        label = f.lblCropRect.Text
+                                       ' A click without a drag makes no new crop.
+                                       Raise(f.picOriginal, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 100, 50, 0))
+                                       Raise(f.picOriginal, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 100, 50, 0))
                                        f.btnAccept.PerformClick()
                                    End Sub)
         Using frm As New frmCropImage, img As Bitmap = Gradient(400, 200)
@@ -112,6 +115,7 @@ Public Class DialogTests
         Dim sOut As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".jpg")
         Gradient(120, 80).Save(sIn, Imaging.ImageFormat.Jpeg)
         Dim openedSizes As New List(Of Size)
+        Dim failMessages As List(Of String) = Nothing
         Dim cleared As Boolean
         WhenShown(Of frmCropImage)(Sub(f)
                                        AnswerFileDialog(sIn)
@@ -120,6 +124,9 @@ Public Class DialogTests
                                        f.tsbtnSave.PerformClick()
                                        ' Saving leaves the crop on screen.
                                        openedSizes.AddRange({f.picOriginal.Image.Size, f.picPreview.Image.Size})
+                                       failMessages = CloseNextMessageBox()
+                                       AnswerFileDialog(Path.Combine(sOut & ".missing", "x.jpg"))
+                                       f.tsbtnSave.PerformClick()
                                        f.tsbtnClear.PerformClick()
                                        cleared = f.picOriginal.Image Is Nothing AndAlso f.picPreview.Image Is Nothing
                                        f.Close()
@@ -130,6 +137,7 @@ Public Class DialogTests
             End Using
             Assert.Equal({New Size(120, 80), New Size(120, 80)}, openedSizes)
             Assert.True(cleared)
+            Assert.Contains("Error on Saving", failMessages.Single())
             Using saved As Image = Image.FromFile(sOut)
                 Assert.Equal(New Size(225, 225), saved.Size)
             End Using

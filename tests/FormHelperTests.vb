@@ -159,7 +159,7 @@ Public Class FormHelperTests
                              frm.BeginInvoke(New Action(AddressOf popup.Hide))
                          End Sub)
                 ShowContextMenuBottomLeft(cm, frm)
-                Assert.Equal(frm.PointToScreen(Point.Empty), location)
+                Assert.Equal(frm.PointToScreen(New Point(0, frm.ClientSize.Height)), location)
             End Using
             Assert.True(opened)
         End Using
@@ -207,11 +207,11 @@ Public Class FormHelperTests
                 dgv.Columns.Add("Age", "Age")
                 Assert.True(ExportGridDataToCSV(sFile, dgv))
                 Assert.Equal("", File.ReadAllText(sFile))
-                dgv.Rows.Add("Bob", 5)
+                dgv.Rows.Add("Bob", "5,5")
                 dgv.Rows.Add(Nothing, Nothing)
                 Assert.True(ExportGridDataToCSV(sFile, dgv))
             End Using
-            Assert.Equal({"Name,Age", """Bob"",5", ","}, File.ReadAllLines(sFile))
+            Assert.Equal({"Name,Age", """Bob"",""5,5""", ","}, File.ReadAllLines(sFile))
         Finally
             File.Delete(sFile)
         End Try

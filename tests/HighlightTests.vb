@@ -15,8 +15,10 @@ Public Class HighlightTests
             Assert.Equal(New Rectangle(17, 17, 106, 26), m_lblHighLight3.Bounds)
             Assert.Equal(Color.FromArgb(111, 161, 217), m_lblHighLight1.BackColor)
             Assert.Equal(0, frm.Controls.GetChildIndex(txt))
+            Dim shown As Label() = Rings(txt)
             Raise(txt, "OnLostFocus", EventArgs.Empty)
             Assert.Empty(Rings(txt))
+            Assert.All(shown, Sub(lbl) Assert.True(lbl.IsDisposed))
             Assert.Null(m_lblHighLight1)
         End Using
     End Sub

@@ -84,7 +84,9 @@ Public Class ImageTests
         Assert.Equal(Color.Blue.ToArgb(), CType(back, Bitmap).GetPixel(50, 10).ToArgb())
 
         Dim sFile As String = TempFile(".jpg")
+        File.WriteAllBytes(sFile, New Byte(99999) {})
         Assert.True(ConvertImageToFile(bmp, sFile))
+        Assert.Equal(ConvertImageToJpegByteArray(bmp).Length, New FileInfo(sFile).Length)
         Using fromFile As Image = Image.FromFile(sFile)
             Assert.Equal(ImageFormat.Jpeg.Guid, fromFile.RawFormat.Guid)
         End Using

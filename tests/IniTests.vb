@@ -56,10 +56,12 @@ Public Class IniTests
         Assert.Equal("k2", ini.Read_Keys("A"))
         Assert.True(ini.DeleteSection("B"))
         Assert.Equal({"A"}, ini.Read_Sections())
-        Assert.Equal(0, ini.ReadSectionKeys("B").Values.Cast(Of String).Count(Function(v) v <> ""))
+        Assert.Equal(0, ini.ReadSectionKeys("B").Count)
+        Assert.Equal("", ini.Read_Keys("B"))
         ini.resetIni()
         Assert.True(File.Exists(m_sFile & ".bak"))
         Assert.False(File.Exists(m_sFile))
+        Assert.Equal({""}, ini.Read_Sections())
     End Sub
 
     <Fact>

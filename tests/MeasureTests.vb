@@ -48,6 +48,20 @@ Public Class MeasureTests
         Assert.True(bigFont > smallFont, bigFont & " > " & smallFont)
     End Sub
 
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub CachedFontsKeepEachLabelsStyle(bMultiLine As Boolean)
+        Using frm As New Form
+            For Each style As FontStyle In {FontStyle.Regular, FontStyle.Bold}
+                Dim lbl As Control = New Label With {.Text = "Style", .Size = New Size(90, 30), .Font = New Font("DejaVu Serif", 8, style)}
+                frm.Controls.Add(lbl)
+                cMeasureString.FitTextToLabelWithFontCache(lbl, frm, bMultiLine)
+                Assert.Equal(style, lbl.Font.Style)
+            Next
+        End Using
+    End Sub
+
     <Fact>
     Public Sub EmptyTextKeepsTheFont()
         Using frm As New Form
