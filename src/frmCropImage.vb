@@ -60,7 +60,7 @@ Public Class frmCropImage
 
     End Sub
 
-    Private Sub crobPictureBox_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picOriginal.MouseDown
+    Private Sub cropPictureBox_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picOriginal.MouseDown
         Try
 
             If e.Button = MouseButtons.Left Then
@@ -113,7 +113,7 @@ Public Class frmCropImage
         End Try
     End Sub
 
-    Private Sub crobPictureBox_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picOriginal.MouseUp
+    Private Sub cropPictureBox_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picOriginal.MouseUp
 
         Try
 
@@ -129,7 +129,7 @@ Public Class frmCropImage
                     ' The image is rescaled to the picture box size first, because the crop
                     ' rectangle is in control coordinates. An 800x600 image in a 400x300 box,
                     ' cropped at (10, 10, 100, 50), gives a 100x50 result, not 200x100.
-                    Dim borjbitmap As Bitmap = New Bitmap(picOriginal.Image, picOriginal.Width, picOriginal.Height)
+                    Dim scaledOriginal As Bitmap = New Bitmap(picOriginal.Image, picOriginal.Width, picOriginal.Height)
 
                     cropBitmap = New Bitmap(cropWidth, cropHeight)
 
@@ -137,9 +137,9 @@ Public Class frmCropImage
                     grphx.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
                     grphx.PixelOffsetMode = Drawing2D.PixelOffsetMode.HighQuality
                     grphx.CompositingQuality = Drawing2D.CompositingQuality.HighQuality
-                    grphx.DrawImage(borjbitmap, 0, 0, croprectangle, GraphicsUnit.Pixel)
+                    grphx.DrawImage(scaledOriginal, 0, 0, croprectangle, GraphicsUnit.Pixel)
                     grphx.Dispose()
-                    borjbitmap.Dispose()
+                    scaledOriginal.Dispose()
                     picPreview.Image = cropBitmap
 
                 End If
@@ -201,13 +201,13 @@ Public Class frmCropImage
             Dim myEncoder As System.Drawing.Imaging.Encoder
             Dim myEncoderParameter As EncoderParameter
             Dim codecs As ImageCodecInfo() = ImageCodecInfo.GetImageEncoders()
-            Dim jgpEncoder As ImageCodecInfo = Nothing
+            Dim jpegEncoder As ImageCodecInfo = Nothing
             Dim i As Integer = 0
 
             While i < codecs.Length
                 ' If no JPEG encoder matches, the Save below fails and the function returns False.
                 If codecs(i).FormatDescription.Equals("JPEG") Then
-                    jgpEncoder = codecs(i)
+                    jpegEncoder = codecs(i)
                     Exit While
                 End If
                 i = i + 1
@@ -219,7 +219,7 @@ Public Class frmCropImage
             ' Quality is read as a 64-bit value on a 0 to 100 scale.
             myEncoderParameter = New EncoderParameter(myEncoder, CType(60, Int64))
             myEncoderParameters.Param(0) = myEncoderParameter
-            bm.Save(dest, jgpEncoder, myEncoderParameters)
+            bm.Save(dest, jpegEncoder, myEncoderParameters)
             bm.Dispose()
             bm = Nothing
             ' This disposes the caller's image, so src must not be used after the call.

@@ -40,7 +40,7 @@ Public Class frmInputBox
 
     End Sub
 
-    Private Sub txtPassword_Keydown(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles txtInput.KeyDown
+    Private Sub txtInput_KeyDown(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles txtInput.KeyDown
         ' Only single-line boxes accept on Enter, since multi-line boxes need Enter for new lines.
         If Not txtInput.Multiline Then
             If e.KeyCode = Keys.Enter Then

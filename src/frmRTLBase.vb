@@ -106,19 +106,19 @@ Public Class frmRTLBase
     End Sub
 
     Private Shared Function GetCurrentCultureInfo() As System.Globalization.CultureInfo
-        Dim LangInEnglish As String
+        Dim sCultureName As String
         Dim myCurrentCultureInfo As System.Globalization.CultureInfo = Nothing
 
         Try
-            LangInEnglish = ""
+            sCultureName = ""
             ' An empty setting gives the invariant culture; an unknown culture name throws and
             ' falls through to the invariant culture below.
-            LangInEnglish = My.Settings("SelectedAppCulture")
+            sCultureName = My.Settings("SelectedAppCulture")
 
-            If String.IsNullOrEmpty(LangInEnglish) Then
+            If String.IsNullOrEmpty(sCultureName) Then
                 myCurrentCultureInfo = Globalization.CultureInfo.InvariantCulture
             Else
-                myCurrentCultureInfo = New System.Globalization.CultureInfo(LangInEnglish)
+                myCurrentCultureInfo = New System.Globalization.CultureInfo(sCultureName)
             End If
 
         Catch ex As Exception

@@ -160,11 +160,11 @@ Public Module modImageProcessing
             Try
                 ' objImg arrives as Object and is converted to a byte array at the call; anything
                 ' that cannot convert throws and ends in the reset below.
-                Dim bmProjectLogo As System.Drawing.Image = modImageProcessing.ConvertByteArrayToImage(objImg)
-                modImageProcessing.LoadImageIntoPicBox(picbox, bmProjectLogo)
+                Dim bmImage As System.Drawing.Image = modImageProcessing.ConvertByteArrayToImage(objImg)
+                modImageProcessing.LoadImageIntoPicBox(picbox, bmImage)
                 If bKeepAspectRatio Then
-                    Dim picImgWidth As Integer = bmProjectLogo.Width
-                    Dim picImgHeight As Integer = bmProjectLogo.Height
+                    Dim picImgWidth As Integer = bmImage.Width
+                    Dim picImgHeight As Integer = bmImage.Height
                     Dim aspectRatio As Double = 0
 
                     ' A square image takes the portrait branch with ratio 1 and keeps the full
@@ -258,23 +258,23 @@ Public Module modImageProcessing
         Dim myBitmap As Bitmap = New Bitmap(oMS)
 
         Dim newSize As New Size
-        Dim intNewLeft As New Point 'for square pics
+        Dim squareOffset As New Point 'for square pics
 
         Dim rat As Double = myBitmap.Width / iSize
         Dim rat2 As Double = myBitmap.Height / iSize
         ' Whichever side is longer relative to iSize decides the scale. Example: 800x400 with
-        ' iSize 200 gives rat 4 and rat2 2, so newSize is 200x100 and intNewLeft.Y is 50, centring
+        ' iSize 200 gives rat 4 and rat2 2, so newSize is 200x100 and squareOffset.Y is 50, centring
         ' it in a 200x200 square. Images smaller than iSize are scaled up.
         If rat > rat2 Then
             'width longer, width will become iSize pix
             newSize.Height = myBitmap.Height / rat
             newSize.Width = myBitmap.Width / rat
-            intNewLeft.Y = ((iSize - newSize.Height) / 2)
+            squareOffset.Y = ((iSize - newSize.Height) / 2)
         Else
             'height longer, height will become iSize pix
             newSize.Height = myBitmap.Height / rat2
             newSize.Width = myBitmap.Width / rat2
-            intNewLeft.X = ((iSize - newSize.Width) / 2)
+            squareOffset.X = ((iSize - newSize.Width) / 2)
         End If
 
         Dim finalPic As Bitmap = Nothing
@@ -284,7 +284,7 @@ Public Module modImageProcessing
             Using bmp As Bitmap = New Bitmap(myBitmap, newSize)
                 Using w As Graphics = Graphics.FromImage(finalPic)
                     w.FillRectangle(Brushes.White, New Rectangle(0, 0, iSize, iSize))
-                    w.DrawImage(bmp, intNewLeft)
+                    w.DrawImage(bmp, squareOffset)
                 End Using
             End Using
         Else

@@ -288,12 +288,12 @@ Public Module modRandALCat
     ''' </summary>
     Private Function isFromTheSet2(ch As Char) As Boolean
 
-        Static Set1 As Integer() = New Integer() {
+        Static Set2 As Integer() = New Integer() {
 1575, 1571, 1573, 1570, 1583, 1584, 1585, 1586, 1608, 1572, 1577, 1609
                     }
         Dim i As Integer = 0
-        For i = 0 To Set1.Length - 1
-            If AscW(ch) = Set1(i) Then
+        For i = 0 To Set2.Length - 1
+            If AscW(ch) = Set2(i) Then
                 Return True
             End If
         Next
