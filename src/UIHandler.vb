@@ -251,7 +251,6 @@ Public Class cMeasureString
                     lbl2.Location = New Drawing.Point(500, 500)
                     lbl2.Text = lbl.Text
                     lbl2.Font = lbl.Font
-                    Dim newLbl = New cMeasureString
 
                     While wBiggestFont >= wSmallestFont
                         Dim wMedSize = ((wBiggestFont - wSmallestFont) \ 2) + wSmallestFont
@@ -354,7 +353,6 @@ Public Class cMeasureString
                     lbl2.Location = New Drawing.Point(500, 500)
                     lbl2.Text = lbl.Text
                     lbl2.Font = lbl.Font
-                    Dim newLbl = New cMeasureString
 
                     While wBiggestFont >= wSmallestFont
                         Dim wMedSize = ((wBiggestFont - wSmallestFont) \ 2) + wSmallestFont

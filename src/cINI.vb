@@ -185,7 +185,6 @@ Class cINI
     ''' Builds a table of section name to ReadSectionKeys table. Blank section names are skipped.
     ''' </summary>
     Function ReadIniAsHashTable() As Hashtable
-        Dim iKeyCounts As Integer = 0
         Dim sSections() As String = Read_Sections()
         Dim ht As New Hashtable
         If sSections Is Nothing Then Return ht
@@ -194,7 +193,6 @@ Class cINI
             If sSection.Trim <> "" Then
                 Dim htSection As Hashtable = ReadSectionKeys(sSection)
                 ht.Add(sSection, htSection)
-                iKeyCounts += 1
             End If
         Next
         Return ht

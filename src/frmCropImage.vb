@@ -32,14 +32,11 @@ Public Class frmCropImage
     Private Sub resizingTrackBar_ValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles resizingTrackBar.ValueChanged
         Try
             Dim resizingSize As Integer
-            Dim tmpX As New PictureBox
-            resizingSize = Integer.Parse(resizingTrackBar.Value)
-
-            tmpX.Image = cropBitmap
+            resizingSize = resizingTrackBar.Value
 
             ' The enlargement always starts from the last crop, not the current preview, so
             ' repeated slider moves do not compound.
-            bm_source = New Bitmap(tmpX.Image)
+            bm_source = New Bitmap(cropBitmap)
 
             ' For a 50x40 crop at slider value 3 this is 150x120. A value of 0, or no crop yet,
             ' throws and the empty Catch leaves the preview unchanged.
@@ -183,8 +180,6 @@ Public Class frmCropImage
     Function SavePhoto(src As Image, dest As String, w As Integer) As Boolean
 
         Try
-            Dim objImage As Image = src
-
             ' The height is fixed at 225 and the source is stretched to fill. With w = 225 every
             ' save is a square, whatever the crop shape.
             Dim bm As Bitmap = New Bitmap(w, 225)
@@ -194,7 +189,7 @@ Public Class frmCropImage
             objGraphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
             objGraphics.CompositingQuality = Drawing2D.CompositingQuality.HighQuality
             objGraphics.InterpolationMode = Drawing2D.InterpolationMode.High
-            objGraphics.DrawImage(objImage, objRectangle, 0, 0, objImage.Width, objImage.Height, GraphicsUnit.Pixel)
+            objGraphics.DrawImage(src, objRectangle, 0, 0, src.Width, src.Height, GraphicsUnit.Pixel)
             objGraphics.Dispose()
 
             Dim myEncoderParameters As EncoderParameters
@@ -223,8 +218,7 @@ Public Class frmCropImage
             bm.Dispose()
             bm = Nothing
             ' This disposes the caller's image, so src must not be used after the call.
-            objImage.Dispose()
-            objImage = Nothing
+            src.Dispose()
             Return True
 
         Catch ex As Exception

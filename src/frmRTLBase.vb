@@ -60,8 +60,8 @@ Public Class frmRTLBase
                 ' puts them back.
                 If TypeOf ctl Is Panel OrElse TypeOf ctl Is GroupBox OrElse
                     ctl.GetType.IsSubclassOf(GetType(Panel)) Then
-                    For Each ctrl As System.Windows.Forms.Control In CType(ctl, Object).Controls
-                        ctrl.Location = CalculateRTL(ctrl.Location, CType(ctl, Object).Size, ctrl.Size)
+                    For Each ctrl As System.Windows.Forms.Control In ctl.Controls
+                        ctrl.Location = CalculateRTL(ctrl.Location, ctl.Size, ctrl.Size)
                     Next
                 End If
             Else
@@ -180,10 +180,9 @@ Public Class frmRTLBase
         Dim val As String
 
         If reader IsNot Nothing Then
-            reader.GetEnumerator()
             ide = reader.GetEnumerator()
             Do While ide.MoveNext()
-                dicEntry = CType((ide.Current), DictionaryEntry)
+                dicEntry = CType(ide.Current, DictionaryEntry)
                 val = ""
                 If dicEntry.Value Is Nothing Then
                     ' Recorded so the key still counts as existing.
@@ -202,8 +201,6 @@ Public Class frmRTLBase
             Loop
             reader.Close()
         End If
-
-        Dim iKeyPair As New Hashtable
 
         For Each sKey As String In data.Keys
 

@@ -411,15 +411,12 @@ Public Module modFormFunctions
 	End Function
 
 	Public Sub ForceHex(ByVal kp As System.Windows.Forms.KeyPressEventArgs)
-		Dim blnSuppress As Boolean = False
-
 		' Allows 0-9, A-F in either case, backspace and space. Any other key is replaced with
 		' Chr(0).
 		If Not (kp.KeyChar Like "[0-9]" _
 				   Or kp.KeyChar Like "[ABCDEFabcdef]" _
 				   Or kp.KeyChar = vbBack _
-				   Or Asc(kp.KeyChar) = 32 _
-				   Or blnSuppress) Then
+				   Or Asc(kp.KeyChar) = 32) Then
 			kp.KeyChar = Chr(0)
 		End If
 
@@ -480,7 +477,7 @@ Public Module modFormFunctions
 								' empty cell as a bare comma.
 								objWriter.Write("""" & dgvCell.Value.ToString.Replace("""", """""") & """" & ",")
 							Else
-								objWriter.Write("" & ",")
+								objWriter.Write(",")
 							End If
 						End If
 					Next

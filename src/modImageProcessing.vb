@@ -226,7 +226,6 @@ Public Module modImageProcessing
 
     Private Function GetEncoderInfo(ByVal format As ImageFormat) As ImageCodecInfo
         Dim codecs() As ImageCodecInfo
-        Dim codec As ImageCodecInfo
         Dim intIndx As Integer
         codecs = ImageCodecInfo.GetImageEncoders
         For intIndx = 0 To codecs.Length - 1
