@@ -278,8 +278,8 @@ Public Class cMeasureString
     End Sub
 
     ''' <summary>
-    ''' Fonts are shared by every call and every label, and the shown code never removes or disposes
-    ''' them. The key is the font name followed by the size and the style, for example "Arial12Bold".
+    ''' Fonts are shared by every call and every label, and nothing removes or disposes them.
+    ''' The key is the font name followed by the size and the style, for example "Arial12Bold".
     ''' </summary>
     Private Shared htFontCache As New Hashtable
     ''' <summary>

@@ -91,8 +91,8 @@ Public Class frmCropImage
                 ' previous rubber band before the new one is drawn.
                 picOriginal.Refresh()
 
-                cropWidth = ((e.X - cropX))
-                cropHeight = ((e.Y - cropY))
+                cropWidth = e.X - cropX
+                cropHeight = e.Y - cropY
                 Using gr As Graphics = picOriginal.CreateGraphics()
                     gr.DrawRectangle(cropPen, cropX, cropY, cropWidth, cropHeight)
                 End Using

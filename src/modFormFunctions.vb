@@ -295,8 +295,7 @@ Public Module modFormFunctions
 	End Sub
 
 	Public Sub txtScanKeys_KeyUp(sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
-		' 8 is the Back key code.
-		If e.KeyValue <> 8 Then
+		If e.KeyValue <> Keys.Back Then
 			'allow direct input back space
 			e.Handled = True
 		End If

@@ -268,14 +268,14 @@ Public Module modRandALCat
     ''' These are letters that join to the letter after them. Only they make the previous neighbour
     ''' count as joined.
     ''' </summary>
-    Private Function isFromTheSet1(ch As Char) As Boolean
+    Private Function joinsBothSides(ch As Char) As Boolean
 
-        Static Set1 As Integer() = New Integer() {
+        Static Letters As Integer() = New Integer() {
 1580, 1581, 1582, 1607, 1593, 1594, 1601, 1602, 1579, 1589, 1590, 1591, 1603, 1605, 1606, 1578, 1604, 1576, 1610, 1587, 1588, 1592, 1574
                     }
         Dim i As Integer = 0
-        For i = 0 To Set1.Length - 1
-            If AscW(ch) = Set1(i) Then
+        For i = 0 To Letters.Length - 1
+            If AscW(ch) = Letters(i) Then
                 Return True
             End If
         Next
@@ -286,14 +286,14 @@ Public Module modRandALCat
     ''' These are letters that take a join from the letter before but never pass one on, so they
     ''' count only as the next neighbour.
     ''' </summary>
-    Private Function isFromTheSet2(ch As Char) As Boolean
+    Private Function joinsPreviousOnly(ch As Char) As Boolean
 
-        Static Set2 As Integer() = New Integer() {
+        Static Letters As Integer() = New Integer() {
 1575, 1571, 1573, 1570, 1583, 1584, 1585, 1586, 1608, 1572, 1577, 1609
                     }
         Dim i As Integer = 0
-        For i = 0 To Set2.Length - 1
-            If AscW(ch) = Set2(i) Then
+        For i = 0 To Letters.Length - 1
+            If AscW(ch) = Letters(i) Then
                 Return True
             End If
         Next
@@ -307,8 +307,8 @@ Public Module modRandALCat
     Private Function Arabize(StrInput As String) As String
         ' The table is built on the first call and reused for the life of the process.
         Static _lstOfGlyph As List(Of GlyphStruct) = Nothing
-        Dim PreviousMode As Boolean
-        Dim NextISMode As Boolean
+        Dim PreviousJoins As Boolean
+        Dim NextJoins As Boolean
         If _lstOfGlyph Is Nothing Then
             ' The constructor order is character, final, initial, medial, isolated, which is not
             ' the order the position tests below use. Where initial equals isolated, the letter
@@ -374,39 +374,39 @@ Public Module modRandALCat
                 ' to get the bollean value
                 'if the character is not in the last char in the field will call the function to get the boolean value 
                 If (i = StrInput.Length - 1) Then
-                    NextISMode = False
+                    NextJoins = False
                 Else
-                    ' The next character joins if it is in either set, since letters of both sets
-                    ' take a join from before.
-                    NextISMode = (isFromTheSet1(StrInput(i + 1)) Or isFromTheSet2(StrInput(i + 1)))
+                    ' The next character joins if it is a letter of either kind, since both take a
+                    ' join from before.
+                    NextJoins = (joinsBothSides(StrInput(i + 1)) Or joinsPreviousOnly(StrInput(i + 1)))
                 End If
 
                 If (i = 0) Then
-                    PreviousMode = False
+                    PreviousJoins = False
                 Else
-                    ' Only a letter of the first set passes a join on. After a letter of the
-                    ' second set, a space or any non-Arabic character, the current letter starts
-                    ' unjoined.
-                    PreviousMode = isFromTheSet1(StrInput((i - 1)))
+                    ' Only a letter that joins on both sides passes a join on. After one that joins
+                    ' the previous letter only, a space or any non-Arabic character, the current
+                    ' letter starts unjoined.
+                    PreviousJoins = joinsBothSides(StrInput(i - 1))
                 End If
                 ' A character of the block with no entry, such as the tatweel, is copied as it is.
                 If lidx = _lstOfGlyph.Count Then
                     sbArabicString.Append(StrInput(i))
                     ' ' If there is a character on the left, and on the right, it will add the middle glyph, its Order+2  if starting from zero
-                ElseIf ((PreviousMode) And (NextISMode)) Then
+                ElseIf ((PreviousJoins) And (NextJoins)) Then
                     sbArabicString.Append(ChrW(_lstOfGlyph(lidx).midglyph))
 
                     'If there is no latter it on the left and exist on the right it will add the Last Glyph order + 1 , if starting from zero
-                ElseIf ((PreviousMode) And (Not NextISMode)) Then
+                ElseIf ((PreviousJoins) And (Not NextJoins)) Then
                     sbArabicString.Append(ChrW(_lstOfGlyph(lidx).endGlyph))
 
 
                     'if there is nothing on the right and exist something on the left, it will add the Initial Glyph, its Order , if starting from zero
-                ElseIf ((Not PreviousMode) And (NextISMode)) Then
+                ElseIf ((Not PreviousJoins) And (NextJoins)) Then
                     sbArabicString.Append(ChrW(_lstOfGlyph(lidx).iniGlyph))
 
                     ' add the isolated Glyph, its Order -1  if starting from zero
-                ElseIf ((Not PreviousMode) And (Not NextISMode)) Then
+                ElseIf ((Not PreviousJoins) And (Not NextJoins)) Then
                     sbArabicString.Append(ChrW(_lstOfGlyph(lidx).isoglyph))
 
                 End If

@@ -39,9 +39,7 @@ Public Module modSSLCommandLineHelpers
                         Exit For
                     End If
                 Next
-                ' oCert is late-bound through Object, and VB matches late-bound member names
-                ' without regard to case.
-                certhash = oCert.Certificatehash
+                certhash = oCert.CertificateHash
                 bReturnValue = True
             Else
                 'something is messed up.
