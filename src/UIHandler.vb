@@ -110,7 +110,7 @@ Public Class cMeasureString
     Private Shared Function GetDC(ByVal hWnd As IntPtr) As IntPtr
     End Function
     <DllImport("gdi32.dll", EntryPoint:="DeleteObject")>
-    Private Shared Function DeleteObject(ByVal hWnd As IntPtr) As Boolean
+    Private Shared Function DeleteObject(ByVal hObject As IntPtr) As Boolean
     End Function
     <DllImport("user32.dll", EntryPoint:="ReleaseDC")>
     Private Shared Function ReleaseDC(ByVal hwnd As IntPtr, ByVal hdc As IntPtr) As IntPtr

@@ -83,7 +83,7 @@ Class cINI
         retStr = Replace(retStr, "%%&&Chr(13)&&%%", vbCrLf)
         Return retStr
     End Function
-    Sub Write_Ini(ByRef iSection As String, ByRef iKeyName As String, ByRef sValue As String)
+    Sub Write_Ini(ByRef sSection As String, ByRef sKeyName As String, ByRef sValue As String)
         If m_Buffer = Nothing Then Err.Raise("670", "INIReadWrite", "Buffer size not set")
         If m_File = "" Then Err.Raise("670", "INIReadWrite", "Filename not set")
 
@@ -91,7 +91,7 @@ Class cINI
         ' sValue is ByRef, so the caller's variable also holds the encoded text afterwards.
         sValue = Replace(sValue, vbCrLf, "%%&&Chr(13)&&%%")
         ' The API result is not checked, so a failed write goes unreported.
-        WritePrivateProfileString(iSection, iKeyName, sValue, m_File)
+        WritePrivateProfileString(sSection, sKeyName, sValue, m_File)
     End Sub
     Function Read_Sections() As String()
         If m_Buffer = Nothing Then Err.Raise("670", "INIReadWrite", "Buffer size not set")
@@ -106,14 +106,14 @@ Class cINI
         If valSize <> Nothing Then retStr = Left(retStr, valSize - 1) Else retStr = ""
         Return Split(retStr, vbNullChar)
     End Function
-    Function Read_Keys(ByRef iSection As String)
+    Function Read_Keys(ByRef sSection As String)
         If m_Buffer = Nothing Then Err.Raise("670", "INIReadWrite", "Buffer size not set")
         If m_File = "" Then Err.Raise("670", "INIReadWrite", "Filename not set")
         Dim retStr As String
         Dim valSize As Integer
         retStr = New String(vbNullChar, m_Buffer)
         ' Returns the key names as one null-separated string, not an array; "" when there are none.
-        valSize = GetPrivateProfileString(iSection, Nothing, Nothing, retStr, m_Buffer, m_File)
+        valSize = GetPrivateProfileString(sSection, Nothing, Nothing, retStr, m_Buffer, m_File)
         If valSize <> Nothing Then retStr = Left(retStr, valSize - 1) Else retStr = ""
         Return retStr
     End Function
@@ -198,27 +198,27 @@ Class cINI
         Return ht
     End Function
 
-    Function DeleteSection(ByRef iSection As String) As Boolean
+    Function DeleteSection(ByRef sSection As String) As Boolean
         DeleteSection = False
         Try
             If m_Buffer = Nothing Then Err.Raise("670", "INIReadWrite", "Buffer size not set")
             If m_File = "" Then Err.Raise("670", "INIReadWrite", "Filename not set")
             ' A null key name removes the whole section. The result is True whenever nothing
             ' throws; the API result is not checked.
-            WritePrivateProfileString(iSection, Nothing, Nothing, m_File)
+            WritePrivateProfileString(sSection, Nothing, Nothing, m_File)
             DeleteSection = True
         Catch ex As Exception
 
         End Try
 
     End Function
-    Function DeleteKey(ByRef iSection As String, ByRef iKeyName As String) As Boolean
+    Function DeleteKey(ByRef sSection As String, ByRef sKeyName As String) As Boolean
         DeleteKey = False
         Try
             If m_Buffer = Nothing Then Err.Raise("670", "INIReadWrite", "Buffer size not set")
             If m_File = "" Then Err.Raise("670", "INIReadWrite", "Filename not set")
             ' A null value removes just this key.
-            WritePrivateProfileString(iSection, iKeyName, Nothing, m_File)
+            WritePrivateProfileString(sSection, sKeyName, Nothing, m_File)
             DeleteKey = True
         Catch ex As Exception
 
